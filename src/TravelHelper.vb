@@ -108,8 +108,19 @@ Public Class TravelHelper
             x = 0.0 : Return 0
         End Try
     End Function
+    ''' <summary>
+    ''' The server and the database that the library reads, as "Server=<server>;Database=<database>".
+    ''' </summary>
     Public Function ConnectionInfo() As String Implements ITravelUtilities.ConnectionInfo
         Dim x As String = ""
+        Try
+            Dim cn As SqlConnection = Functions.OpenConnection()
+            x = "Server=" & cn.DataSource & ";Database=" & cn.Database
+            cn.Close()
+            cn.Dispose()
+        Catch ex As Exception
+            x = ex.Message
+        End Try
         Return x
     End Function
     ''' <summary>
@@ -512,8 +523,30 @@ Public Class TravelHelper
         ' are collapsed.
         Return Replace(Trim(words), "  ", " ")
     End Function
+    ''' <summary>
+    ''' Looks up the translated text for ID; with no row, or on any failure, DefaultText is returned.
+    ''' </summary>
     Public Function Translate(ByVal ID As Double, ByVal DefaultText As String) As String Implements ITravelUtilities.Translate
-        Dim x As String = ""
+        Dim x As String = DefaultText
+        Try
+            Dim cn As SqlConnection = Functions.OpenConnection()
+            Dim sQl As String = "SELECT Translation FROM Translations WHERE ID=@ID"
+            Dim ds As New DataSet
+            Dim da As New SqlDataAdapter(sQl, cn)
+            da.SelectCommand.CommandTimeout = 0
+            da.SelectCommand.Parameters.AddWithValue("@ID", ID)
+            da.Fill(ds, "tbl")
+            Dim dt As DataTable = ds.Tables("tbl")
+            If dt.Rows.Count > 0 Then
+                x = dt.Rows(0)("Translation").ToString
+            End If
+            dt.Dispose()
+            da.Dispose()
+            ds.Dispose()
+            cn.Close()
+            cn.Dispose()
+        Catch ex As Exception
+        End Try
         Return x
     End Function
     ''' <summary>

@@ -91,4 +91,16 @@ Public Class DatabaseJobTests
         Assert.Equal("PAR", Helper.AirportCityName("PAR"))
         Assert.Equal("XYZ", Helper.RailCityName("XYZ"))
     End Sub
+
+    <Fact>
+    Public Sub ConnectionInfoNamesTheServerAndDatabaseOfTheDsn()
+        Assert.Equal("Server=" & Database.Server & ";Database=jobs", Helper.ConnectionInfo())
+    End Sub
+
+    <Fact>
+    Public Sub TranslateGivesTheStoredTextOrTheDefault()
+        Database.Execute("INSERT INTO Translations VALUES (7, 'Salida')")
+        Assert.Equal("Salida", Helper.Translate(7, "Departure"))
+        Assert.Equal("Arrival", Helper.Translate(8, "Arrival"))
+    End Sub
 End Class
