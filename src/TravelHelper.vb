@@ -335,7 +335,7 @@ Public Class TravelHelper
             Case 1 : words = words & " un billón"
             Case 2 : words = words & " dos billones"
             Case 3 : words = words & " tres billones"
-            Case 4 : words = words & " cuatro Billones"
+            Case 4 : words = words & " cuatro billones"
             Case 5 : words = words & " cinco billones"
             Case 6 : words = words & " seis billones"
             Case 7 : words = words & " siete billones"
@@ -343,15 +343,15 @@ Public Class TravelHelper
             Case 9 : words = words & " nueve billones"
         End Select
         Select Case BDnums
-            Case 1 : words = words & " cien" & IIf(Cnums > 0, "to", " mil millones").ToString
-            Case 2 : words = words & " doscientos" & IIf(BCnums > 0, "", " mil millones").ToString
-            Case 3 : words = words & " trescientos" & IIf(BCnums > 0, "", " mil millones").ToString
-            Case 4 : words = words & " cuatrocientos" & IIf(BCnums > 0, "", " mil millones").ToString
-            Case 5 : words = words & " quinientos" & IIf(BCnums > 0, "", " mil millones").ToString
-            Case 6 : words = words & " seiscientos" & IIf(BCnums > 0, "", " mil millones").ToString
-            Case 7 : words = words & " setecientos" & IIf(BCnums > 0, "", " mil millones").ToString
-            Case 8 : words = words & " ochocientosF" & IIf(BCnums > 0, "", " mil millones").ToString
-            Case 9 : words = words & " novecientos" & IIf(BCnums > 0, "", " mil millones").ToString
+            Case 1 : words = words & " cien" & IIf(BCnums > 0 Or BBnums > 0, "to", " mil millones").ToString
+            Case 2 : words = words & " doscientos" & IIf(BCnums > 0 Or BBnums > 0, "", " mil millones").ToString
+            Case 3 : words = words & " trescientos" & IIf(BCnums > 0 Or BBnums > 0, "", " mil millones").ToString
+            Case 4 : words = words & " cuatrocientos" & IIf(BCnums > 0 Or BBnums > 0, "", " mil millones").ToString
+            Case 5 : words = words & " quinientos" & IIf(BCnums > 0 Or BBnums > 0, "", " mil millones").ToString
+            Case 6 : words = words & " seiscientos" & IIf(BCnums > 0 Or BBnums > 0, "", " mil millones").ToString
+            Case 7 : words = words & " setecientos" & IIf(BCnums > 0 Or BBnums > 0, "", " mil millones").ToString
+            Case 8 : words = words & " ochocientos" & IIf(BCnums > 0 Or BBnums > 0, "", " mil millones").ToString
+            Case 9 : words = words & " novecientos" & IIf(BCnums > 0 Or BBnums > 0, "", " mil millones").ToString
         End Select
         Select Case BCnums
             Case 1
@@ -383,15 +383,15 @@ Public Class TravelHelper
             Case 9 : words = words & "nueve mil millones"
         End Select
         Select Case hmnums
-            Case 1 : words = words & " cien" & IIf(tmnums > 0, "to", " millones").ToString
-            Case 2 : words = words & " doscientos" & IIf(tmnums > 0, "", " millones").ToString
-            Case 3 : words = words & " trescientos" & IIf(tmnums > 0, "", " millones").ToString
-            Case 4 : words = words & " cuatrocientos" & IIf(tmnums > 0, "", " millones").ToString
-            Case 5 : words = words & " quinientos" & IIf(tmnums > 0, "", " millones").ToString
-            Case 6 : words = words & " seiscientos" & IIf(tmnums > 0, "", " millones").ToString
-            Case 7 : words = words & " setecientos" & IIf(tmnums > 0, "", " millones").ToString
-            Case 8 : words = words & " ochocientos" & IIf(tmnums > 0, "", " millones").ToString
-            Case 9 : words = words & " novecientos" & IIf(tmnums > 0, "", " millones").ToString
+            Case 1 : words = words & " cien" & IIf(tmnums > 0 Or Mnums > 0, "to", " millones").ToString
+            Case 2 : words = words & " doscientos" & IIf(tmnums > 0 Or Mnums > 0, "", " millones").ToString
+            Case 3 : words = words & " trescientos" & IIf(tmnums > 0 Or Mnums > 0, "", " millones").ToString
+            Case 4 : words = words & " cuatrocientos" & IIf(tmnums > 0 Or Mnums > 0, "", " millones").ToString
+            Case 5 : words = words & " quinientos" & IIf(tmnums > 0 Or Mnums > 0, "", " millones").ToString
+            Case 6 : words = words & " seiscientos" & IIf(tmnums > 0 Or Mnums > 0, "", " millones").ToString
+            Case 7 : words = words & " setecientos" & IIf(tmnums > 0 Or Mnums > 0, "", " millones").ToString
+            Case 8 : words = words & " ochocientos" & IIf(tmnums > 0 Or Mnums > 0, "", " millones").ToString
+            Case 9 : words = words & " novecientos" & IIf(tmnums > 0 Or Mnums > 0, "", " millones").ToString
         End Select
         Select Case tmnums
             Case 1
@@ -519,9 +519,9 @@ Public Class TravelHelper
             Case 8 : words = words & " ocho"
             Case 9 : words = words & " nueve"
         End Select
-        ' Every part is appended with a leading space, so the result is trimmed and doubled spaces
-        ' are collapsed.
-        Return Replace(Trim(words), "  ", " ")
+        ' Every part is appended with a leading space, so the result is trimmed, doubled spaces
+        ' are collapsed, and "dieci" and "veinti" are joined to the word that follows them.
+        Return Replace(Replace(Replace(Trim(words), "  ", " "), "dieci ", "dieci"), "veinti ", "veinti")
     End Function
     ''' <summary>
     ''' Looks up the translated text for ID; with no row, or on any failure, DefaultText is returned.

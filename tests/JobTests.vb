@@ -57,6 +57,15 @@ Public Class JobTests
     <InlineData(150000, "ciento cincuenta mil")>
     <InlineData(1000, "mil")>
     <InlineData(105, "ciento cinco")>
+    <InlineData(16, "dieciseis")>
+    <InlineData(21, "veintiuno")>
+    <InlineData(21000, "veintiun mil")>
+    <InlineData(22500000, "veintidos millones quinientos mil")>
+    <InlineData(203000000, "doscientos tres millones")>
+    <InlineData(203000000000R, "doscientos tres mil millones")>
+    <InlineData(100000010000R, "cien mil millones diez mil")>
+    <InlineData(800000000000R, "ochocientos mil millones")>
+    <InlineData(4000000000000R, "cuatro billones")>
     Public Sub ToWordsSpWritesTheWholePartInSpanish(ByVal Amount As Double, ByVal Expected As String)
         Assert.Equal(Expected, Helper.ToWordsSp(Amount))
     End Sub
