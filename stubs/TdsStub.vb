@@ -196,12 +196,12 @@ Public Module TdsStub
         Dim doneToken As Byte = If(rpc, &HFF, &HFD)
         Try
             Using cmd
-                Dim reader As SqliteDataReader = cmd.ExecuteReader()
-                Do
-                    If reader.FieldCount > 0 Then Done(w, doneToken, &H11, WriteResult(w, reader))
-                Loop While reader.NextResult()
-                Done(w, doneToken, If(rpc, &H11, &H10), Math.Max(0, reader.RecordsAffected))
-                reader.Close()
+                Using reader As SqliteDataReader = cmd.ExecuteReader()
+                    Do
+                        If reader.FieldCount > 0 Then Done(w, doneToken, &H11, WriteResult(w, reader))
+                    Loop While reader.NextResult()
+                    Done(w, doneToken, If(rpc, &H11, &H10), Math.Max(0, reader.RecordsAffected))
+                End Using
             End Using
             If rpc Then w.Write(CByte(&H79)) : w.Write(0) : Done(w, &HFE, 0, 0)
         Catch ex As Exception
