@@ -19,8 +19,10 @@ Module Functions
             Dim Server As String = ""
             Dim DatabaseName As String = ""
             Dim Integrated_Security As Boolean = False
-            Dim uid As String = ""
-            Dim pwd As String = "YOUR_SQL_PASSWORD"
+            ' The SQL Server login when not integrated: the values UID (AppUser unless set) and PWD
+            ' under REGENTRY.
+            Dim uid As String = GetRegValue(RegistryHive.CurrentUser, REGENTRY, "UID", "AppUser")
+            Dim pwd As String = GetRegValue(RegistryHive.CurrentUser, REGENTRY, "PWD", "")
             ' DSN Name from registry 
             DSN = GetRegValue(RegistryHive.CurrentUser, REGENTRY, "DSN", "")
 
@@ -32,18 +34,19 @@ Module Functions
                 Dim pos As Integer = InStr(dbfolder, Application.ProductVersion)
                 If pos > 0 Then dbfolder = Left(dbfolder, pos - 1)
                 Dim dbFile = dbfolder & "jobs.mdb"
-                Dim dbConnection As OleDb.OleDbConnection = New OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & dbFile)
-                dbConnection.Open()
-                Dim sqlCommand3 As OleDbCommand = New OleDbCommand("SELECT * FROM [Settings]", dbConnection)
-                Dim o3 As OleDbDataReader = sqlCommand3.ExecuteReader()
-                If o3.Read() Then
-                    Server = o3.Item("Server").ToString
-                    DatabaseName = o3.Item("Database").ToString
-                End If
-                o3.Close()
-                sqlCommand3.Dispose()
-                dbConnection.Close()
-                dbConnection.Dispose()
+                Using dbConnection As OleDb.OleDbConnection = New OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & dbFile)
+                    dbConnection.Open()
+                    Dim sqlCommand3 As OleDbCommand = New OleDbCommand("SELECT * FROM [Settings]", dbConnection)
+                    Dim o3 As OleDbDataReader = sqlCommand3.ExecuteReader()
+                    If o3.Read() Then
+                        Server = o3.Item("Server").ToString
+                        DatabaseName = o3.Item("Database").ToString
+                    End If
+                    o3.Close()
+                    sqlCommand3.Dispose()
+                    dbConnection.Close()
+                    dbConnection.Dispose()
+                End Using
 
             Else ' Found DSN Name in Registry 
                 Server = GetRegValue(RegistryHive.LocalMachine, "Software\odbc\odbc.ini\" & DSN, "Server", "")
@@ -59,14 +62,15 @@ Module Functions
             If (Integrated_Security = True) Then
                 sqlconstring = "Server=" & Server & ";Database=" & DatabaseName & ";Integrated Security=SSPI"
             Else
-                sqlconstring = "server=" & Server & ";uid=AppUser;pwd=" & pwd & ";database=" & DatabaseName
+                sqlconstring = "server=" & Server & ";uid=" & uid & ";pwd=" & pwd & ";database=" & DatabaseName
             End If
 
             sqlcon.ConnectionString = sqlconstring
             sqlcon.Open()
 
         Catch ex As Exception
-            ' Do nothing
+            ' The caller gets the real cause, not an unopened connection.
+            Throw
         End Try
         Return sqlcon
 
@@ -106,6 +110,8 @@ Module Functions
         Catch ex As Exception
             ' Value not found or Key not found
             ' Do Nothing
+        Finally
+            If Not (SubKey Is Nothing) Then SubKey.Close()
         End Try
 
     End Function

@@ -95,6 +95,14 @@ Public Class DatabaseJobTests
     <Fact>
     Public Sub ConnectionInfoNamesTheServerAndDatabaseOfTheDsn()
         Assert.Equal("Server=" & Database.Server & ";Database=jobs", Helper.ConnectionInfo())
+        ' A login that fails (integrated security has no Kerberos here) gives the error, not the names.
+        Dim odbc As RegistryKey = Registry.CurrentUser.CreateSubKey("Software\odbc\odbc.ini\CRUFLtTests")
+        odbc.SetValue("Trusted_Connection", "Yes")
+        Try
+            Assert.DoesNotContain("Server=", Helper.ConnectionInfo())
+        Finally
+            odbc.DeleteValue("Trusted_Connection")
+        End Try
     End Sub
 
     <Fact>
