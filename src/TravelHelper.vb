@@ -97,6 +97,9 @@ Public Class TravelHelper
             lat2 = (90 - lat2) * pi / 180
             Dim theta As Double = (lon1 - lon2) * pi / 180
             x = Math.Cos(lat1) * Math.Cos(lat2) + Math.Sin(lat1) * Math.Sin(lat2) * Math.Cos(theta)
+            ' Rounding can put x just above 1 for two equal points, where the square root below
+            ' would be NaN; x is held at 1.
+            If x > 1 Then x = 1
             ' Arccosine written through arctangent: acos(x) = atan(-x / sqrt(1 - x^2)) + pi/2,
             ' where 2 * atan(1) = pi/2. When x is exactly 1 the division gives -Infinity, Atan
             ' returns -pi/2 and the distance comes out 0 rather than an error.
@@ -130,8 +133,9 @@ Public Class TravelHelper
     ''' </summary>
     Public Function CityPairs(ByVal ID As Double) As String Implements ITravelUtilities.CityPairs
         Dim x As String = ""
+        Dim cn As SqlConnection = Nothing
         Try
-            Dim cn As SqlConnection = Functions.OpenConnection()
+            cn = Functions.OpenConnection()
             Dim sQl As String = "SELECT DepartureCityCode,ArrivalCityCode FROM Segments WHERE InvoiceDetailID=" & ID & " ORDER BY SegmentID"
             Dim ds As New DataSet
             Dim da As New SqlDataAdapter(sQl, cn)
@@ -160,6 +164,8 @@ Public Class TravelHelper
             ' Any failure, including opening the connection, is returned as the exception message
             ' in place of the routing, so the report shows that text.
             x = ex.Message
+        Finally
+            If cn IsNot Nothing Then cn.Dispose()
         End Try
         Return x
     End Function
@@ -168,13 +174,14 @@ Public Class TravelHelper
     ''' </summary>
     Public Function IfCityPairs(ByVal SegmentTable As String, ByVal ID As Double) As String Implements ITravelUtilities.IfCityPairs
         Dim x As String = ""
+        Dim cn As SqlConnection = Nothing
         Try
             ' A table name cannot be passed as a SQL parameter, so it is limited to letters,
             ' digits, underscore, dot and square brackets before being joined into the query.
             ' Nothing becomes "", fails the pattern, and "Invalid segment table name." is
             ' returned.
             If Not Regex.IsMatch(If(SegmentTable, ""), "^[A-Za-z0-9_.\[\]]+$") Then Throw New ArgumentException("Invalid segment table name.")
-            Dim cn As SqlConnection = Functions.OpenConnection()
+            cn = Functions.OpenConnection()
             Dim sQl As String = "SELECT DepartureCityCode,ArrivalCityCode FROM " & SegmentTable & " WHERE InvoiceDetailID=" & ID & " ORDER BY SegmentID"
             Dim ds As New DataSet
             Dim da As New SqlDataAdapter(sQl, cn)
@@ -198,6 +205,8 @@ Public Class TravelHelper
             cn.Dispose()
         Catch ex As Exception
             x = ex.Message
+        Finally
+            If cn IsNot Nothing Then cn.Dispose()
         End Try
         Return x
     End Function
@@ -207,8 +216,9 @@ Public Class TravelHelper
     ''' </summary>
     Public Function Classes(ByVal ID As Double) As String Implements ITravelUtilities.Classes
         Dim x As String = ""
+        Dim cn As SqlConnection = Nothing
         Try
-            Dim cn As SqlConnection = Functions.OpenConnection()
+            cn = Functions.OpenConnection()
             Dim sQl As String = "SELECT ClassOfService FROM Segments WHERE InvoiceDetailID=" & ID & " ORDER BY SegmentID"
             Dim ds As New DataSet
             Dim da As New SqlDataAdapter(sQl, cn)
@@ -229,6 +239,8 @@ Public Class TravelHelper
             cn.Dispose()
         Catch ex As Exception
             x = ex.Message
+        Finally
+            If cn IsNot Nothing Then cn.Dispose()
         End Try
         Return x
     End Function
@@ -239,8 +251,9 @@ Public Class TravelHelper
     ''' </summary>
     Public Function AirportCityName(ByVal CityCode As String) As String Implements ITravelUtilities.AirportCityName
         Dim x As String = CityCode
+        Dim cn As SqlConnection = Nothing
         Try
-            Dim cn As SqlConnection = Functions.OpenConnection()
+            cn = Functions.OpenConnection()
             Dim sQl As String = "SELECT CityName FROM Cities WHERE CityType=0 AND CityCode=@CityCode"
             Dim ds As New DataSet
             Dim da As New SqlDataAdapter(sQl, cn)
@@ -259,6 +272,8 @@ Public Class TravelHelper
             cn.Close()
             cn.Dispose()
         Catch ex As Exception
+        Finally
+            If cn IsNot Nothing Then cn.Dispose()
         End Try
         Return x
     End Function
@@ -267,8 +282,9 @@ Public Class TravelHelper
     ''' </summary>
     Public Function RailCityName(ByVal CityCode As String) As String Implements ITravelUtilities.RailCityName
         Dim x As String = CityCode
+        Dim cn As SqlConnection = Nothing
         Try
-            Dim cn As SqlConnection = Functions.OpenConnection()
+            cn = Functions.OpenConnection()
             Dim sQl As String = "SELECT CityName FROM Cities WHERE CityType=1 AND CityCode=@CityCode"
             Dim ds As New DataSet
             Dim da As New SqlDataAdapter(sQl, cn)
@@ -285,6 +301,8 @@ Public Class TravelHelper
             cn.Close()
             cn.Dispose()
         Catch ex As Exception
+        Finally
+            If cn IsNot Nothing Then cn.Dispose()
         End Try
         Return x
     End Function
@@ -301,14 +319,14 @@ Public Class TravelHelper
         Return x
     End Function
     ''' <summary>
-    ''' Writes the whole part of an amount as Spanish words. The sign is dropped by Math.Abs, and
-    ''' zero gives an empty string. Only plain whole numbers fit the digit slots below: a decimal
-    ''' separator or exponent from CStr lands in a slot and CInt throws on it. More than 13 digits
-    ''' loses the leading ones to Right.
+    ''' Writes the whole part of an amount as Spanish words. Fix drops the fraction, the sign is
+    ''' dropped by Math.Abs, and zero gives an empty string. An exponent from CStr (1E+15 and up)
+    ''' lands in a digit slot below and CInt throws on it. More than 13 digits loses the leading
+    ''' ones to Right.
     ''' </summary>
     Public Function ToWordsSp(ByVal num As Double) As String Implements ITravelUtilities.ToWordsSp
         If Not IsNumeric(num) Then Return ""
-        Dim NumberAsString As String = CStr(Math.Abs(num))
+        Dim NumberAsString As String = CStr(Math.Abs(Fix(num)))
         Dim words As String = ""
         ' numlen counts the characters before padding, so it measures the size of the amount for
         ' the "mil" choice below; 1000 gives 4.
@@ -377,10 +395,10 @@ Public Class TravelHelper
             Case 3 : words = words & " tres mil millones"
             Case 4 : words = words & " cuatro mil millones"
             Case 5 : words = words & " cinco mil millones"
-            Case 6 : words = words & "seis mil millones"
-            Case 7 : words = words & "siete mil millones"
-            Case 8 : words = words & "ocho mil millones"
-            Case 9 : words = words & "nueve mil millones"
+            Case 6 : words = words & " seis mil millones"
+            Case 7 : words = words & " siete mil millones"
+            Case 8 : words = words & " ocho mil millones"
+            Case 9 : words = words & " nueve mil millones"
         End Select
         Select Case hmnums
             Case 1 : words = words & " cien" & IIf(tmnums > 0 Or Mnums > 0, "to", " millones").ToString
@@ -417,10 +435,10 @@ Public Class TravelHelper
             Case 3 : words = words & " tres millones"
             Case 4 : words = words & " cuatro millones"
             Case 5 : words = words & " cinco millones"
-            Case 6 : words = words & "seis millones"
-            Case 7 : words = words & "siete millones"
-            Case 8 : words = words & "ocho millones"
-            Case 9 : words = words & "nueve millones"
+            Case 6 : words = words & " seis millones"
+            Case 7 : words = words & " siete millones"
+            Case 8 : words = words & " ocho millones"
+            Case 9 : words = words & " nueve millones"
         End Select
         ' "cien" becomes "ciento" when tens or units of thousands follow, and "mil" is added here
         ' only when they don't. So 100000 reads "cien mil" and 150000 "ciento cincuenta mil".
@@ -528,8 +546,9 @@ Public Class TravelHelper
     ''' </summary>
     Public Function Translate(ByVal ID As Double, ByVal DefaultText As String) As String Implements ITravelUtilities.Translate
         Dim x As String = DefaultText
+        Dim cn As SqlConnection = Nothing
         Try
-            Dim cn As SqlConnection = Functions.OpenConnection()
+            cn = Functions.OpenConnection()
             Dim sQl As String = "SELECT Translation FROM Translations WHERE ID=@ID"
             Dim ds As New DataSet
             Dim da As New SqlDataAdapter(sQl, cn)
@@ -546,6 +565,8 @@ Public Class TravelHelper
             cn.Close()
             cn.Dispose()
         Catch ex As Exception
+        Finally
+            If cn IsNot Nothing Then cn.Dispose()
         End Try
         Return x
     End Function

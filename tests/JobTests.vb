@@ -60,7 +60,9 @@ Public Class JobTests
     <InlineData(16, "dieciseis")>
     <InlineData(21, "veintiuno")>
     <InlineData(21000, "veintiun mil")>
+    <InlineData(1234.56, "mil doscientos treinta y cuatro")>
     <InlineData(22500000, "veintidos millones quinientos mil")>
+    <InlineData(106000000, "ciento seis millones")>
     <InlineData(203000000, "doscientos tres millones")>
     <InlineData(203000000000R, "doscientos tres mil millones")>
     <InlineData(100000010000R, "cien mil millones diez mil")>
