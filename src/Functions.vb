@@ -36,14 +36,14 @@ Module Functions
                 Dim dbFile = dbfolder & "jobs.mdb"
                 Using dbConnection As OleDb.OleDbConnection = New OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & dbFile)
                     dbConnection.Open()
-                    Dim sqlCommand3 As OleDbCommand = New OleDbCommand("SELECT * FROM [Settings]", dbConnection)
-                    Dim o3 As OleDbDataReader = sqlCommand3.ExecuteReader()
-                    If o3.Read() Then
-                        Server = o3.Item("Server").ToString
-                        DatabaseName = o3.Item("Database").ToString
+                    Dim dbCommand As OleDbCommand = New OleDbCommand("SELECT * FROM [Settings]", dbConnection)
+                    Dim dbReader As OleDbDataReader = dbCommand.ExecuteReader()
+                    If dbReader.Read() Then
+                        Server = dbReader.Item("Server").ToString
+                        DatabaseName = dbReader.Item("Database").ToString
                     End If
-                    o3.Close()
-                    sqlCommand3.Dispose()
+                    dbReader.Close()
+                    dbCommand.Dispose()
                     dbConnection.Close()
                     dbConnection.Dispose()
                 End Using
