@@ -108,7 +108,7 @@ Public Class TravelHelper
 
             Return Distance
         Catch ex As Exception
-            x = 0.0 : Return 0
+            Return 0
         End Try
     End Function
     ''' <summary>
