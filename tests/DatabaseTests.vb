@@ -28,9 +28,9 @@ Public Class StandIn
     End Sub
 End Class
 
-' The jobs that read the database, through ITravelUtilities on a new TravelHelper, each on its
+' The members that read the database, through ITravelUtilities on a new TravelHelper, each on its
 ' own invoice or city codes.
-Public Class DatabaseJobTests
+Public Class DatabaseTests
     Implements IClassFixture(Of StandIn)
 
     Private ReadOnly Helper As ITravelUtilities = New TravelHelper()

@@ -1,6 +1,6 @@
-' The jobs that need no database, called through ITravelUtilities on a new TravelHelper as the
+' The members that need no database, called through ITravelUtilities on a new TravelHelper as the
 ' report engine calls them.
-Public Class JobTests
+Public Class TravelHelperTests
     Private ReadOnly Helper As ITravelUtilities = New TravelHelper()
 
     <Fact>
